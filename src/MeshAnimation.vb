@@ -202,6 +202,9 @@ Public Class AnalogTrack
     End Function
 
     Private Function GetInterpKeyQuat(ByVal time As Single) As Quat
+        If KeyQuat.Count = 1 Then
+            Return KeyQuat(0)
+        End If
         If time >= KeyTime(KeyTime.Count - 1) Then
             Return Me.KeyQuat(KeyQuat.Count - 1)
         End If

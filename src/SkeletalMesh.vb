@@ -112,8 +112,8 @@ Public Class SkeletalMesh : Inherits LodMesh
                 Dim Wedge As MeshWedge
                 Wedge.iVertex = .ReadUInt16()
                 'I am not sure whether y=1-v override is a good idea.
-                Wedge.TexUV.U = CByte(.ReadSingle())
-                Wedge.TexUV.V = CByte(.ReadSingle())
+                Wedge.TexUV.U = .ReadByte()
+                Wedge.TexUV.V = .ReadByte()
 
 
                 Wedges.Add(Wedge)

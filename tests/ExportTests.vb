@@ -52,6 +52,8 @@ Public Class ExportTests
         Dim q As Single() = Enumerable.Range(0, 4).Select(Function(i) keys.Float(8, 12 + 4 * i)).ToArray()
         Assert.Equal(Math.Sqrt(0.5), q(0), 5)
         Assert.Equal(1.0, Math.Sqrt(q.Sum(Function(x) x * x)), 5)
+        ' The same frame for bone Root, whose single rotation key holds while its position moves.
+        Assert.Equal({4.0F, 0, 0, 0, 0, 0, 1.0F}, Enumerable.Range(0, 7).Select(Function(i) keys.Float(6, 4 * i)))
     End Sub
 
     <Fact>

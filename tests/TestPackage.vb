@@ -75,7 +75,7 @@ Friend Class TestPackage
         b.Compact(1) : b.Shorts(0, 1, 2, faceMaterial)
         b.Compact(3) : b.Shorts(0, 1, 2)
         b.Compact(3)
-        b.Shorts(0) : b.Floats(0, 0) : b.Shorts(1) : b.Floats(128, 64) : b.Shorts(2) : b.Floats(255, 0)
+        b.Shorts(0) : b.Write(New Byte() {0, 0}) : b.Shorts(1) : b.Write(New Byte() {128, 64}) : b.Shorts(2) : b.Write(New Byte() {255, 0})
         b.Compact(1) : b.Write(0UI) : b.Write(0)
         b.Floats(1, 0.5, 1) : b.Write(10) : b.Floats(0.5, 0)
         b.Compact(3) : b.Floats(0, 0, 0, 10, 20, 30, 0, 10, 0)
@@ -94,7 +94,8 @@ Friend Class TestPackage
 
     ''' <summary>
     ''' Bones Root, Spine and Head; a sequence Base of one frame, one key a bone, and a sequence Walk
-    ''' whose two keys a bone, at times 0 and 0.5, are resampled to four frames.
+    ''' whose two keys a bone, at times 0 and 0.5, are resampled to four frames. Root's Walk track holds
+    ''' one rotation key for both times.
     ''' </summary>
     Function Animation(Optional ByVal extraByte As Boolean = False) As Byte()
         Dim b As New Body
@@ -110,7 +111,7 @@ Friend Class TestPackage
             b.Compact(3)
             For bone As Integer = 0 To 2
                 b.Write(0UI)
-                b.Compact(keys) : b.Floats(0, 0, 0, 1) : If keys = 2 Then b.Floats(1, 0, 0, 0)
+                b.Compact(If(bone = 0, 1, keys)) : b.Floats(0, 0, 0, 1) : If keys = 2 And bone > 0 Then b.Floats(1, 0, 0, 0)
                 b.Compact(keys) : b.Floats(0, 0, bone) : If keys = 2 Then b.Floats(8, 0, bone)
                 b.Compact(keys) : b.Floats(0) : If keys = 2 Then b.Floats(0.5)
             Next
