@@ -176,6 +176,17 @@ Public Class AnalogTrack
         End If
     End Function
 
+    ''' <summary>
+    ''' A track with a single rotation key holds that key for every frame.
+    ''' </summary>
+    Public Function GetKeyQuat(ByVal num As Integer) As Quat
+        If KeyQuat.Count = 1 Then
+            Return KeyQuat(0)
+        Else
+            Return KeyQuat(num)
+        End If
+    End Function
+
     Private Function GetInterpKeyPos(ByVal time As Single) As UPLib.Vector
         If KeyPos.Count = 1 Then
             Return KeyPos(0)

@@ -477,10 +477,10 @@ Public Class SkeletalMesh : Inherits LodMesh
                         For j As Integer = 0 To Seq.NumFrames - 1
                             For Each at As AnalogTrack In AnimTracks
                                 w.WriteVector(at.GetKeyPos(j))
-                                w.WriteSingle(at.KeyQuat(j).X)
-                                w.WriteSingle(at.KeyQuat(j).Y)
-                                w.WriteSingle(at.KeyQuat(j).Z)
-                                w.WriteSingle(at.KeyQuat(j).W)
+                                w.WriteSingle(at.GetKeyQuat(j).X)
+                                w.WriteSingle(at.GetKeyQuat(j).Y)
+                                w.WriteSingle(at.GetKeyQuat(j).Z)
+                                w.WriteSingle(at.GetKeyQuat(j).W)
                                 w.WriteSingle(at.KeyTime(j))
                             Next
                         Next

@@ -44,16 +44,18 @@ Public Class ExportTests
         Assert.Equal({"Root", "Spine", "Head"}, Enumerable.Range(0, 3).Select(Function(i) chunks("BONENAMES").Str(i)))
         Dim info As Chunk = chunks("ANIMINFO")
         Assert.Equal({"Base", "Walk"}, {info.Str(0), info.Str(1)})
-        Assert.Equal({0, 1, 1, 4}, {info.Int(0, 160), info.Int(0, 164), info.Int(1, 160), info.Int(1, 164)})
+        Assert.Equal({0, 2, 2, 4}, {info.Int(0, 160), info.Int(0, 164), info.Int(1, 160), info.Int(1, 164)})
         ' Walk's second frame, at time 0.25, for bone Head: halfway between its two keys.
         Dim keys As Chunk = chunks("ANIMKEYS")
-        Assert.Equal(15, keys.Count)
-        Assert.Equal({4.0F, 0, 2.0F, 0.25F}, {keys.Float(8, 0), keys.Float(8, 4), keys.Float(8, 8), keys.Float(8, 28)})
-        Dim q As Single() = Enumerable.Range(0, 4).Select(Function(i) keys.Float(8, 12 + 4 * i)).ToArray()
+        Assert.Equal(18, keys.Count)
+        Assert.Equal({4.0F, 0, 2.0F, 0.25F}, {keys.Float(11, 0), keys.Float(11, 4), keys.Float(11, 8), keys.Float(11, 28)})
+        Dim q As Single() = Enumerable.Range(0, 4).Select(Function(i) keys.Float(11, 12 + 4 * i)).ToArray()
         Assert.Equal(Math.Sqrt(0.5), q(0), 5)
         Assert.Equal(1.0, Math.Sqrt(q.Sum(Function(x) x * x)), 5)
-        ' The same frame for bone Root, whose single rotation key holds while its position moves.
-        Assert.Equal({4.0F, 0, 0, 0, 0, 0, 1.0F}, Enumerable.Range(0, 7).Select(Function(i) keys.Float(6, 4 * i)))
+        ' Bone Root's single rotation key holds while its position moves, in Walk's second frame and
+        ' in Base's, whose keys are written as they are.
+        Assert.Equal({4.0F, 0, 0, 0, 0, 0, 1.0F}, Enumerable.Range(0, 7).Select(Function(i) keys.Float(9, 4 * i)))
+        Assert.Equal({8.0F, 0, 0, 0, 0, 0, 1.0F}, Enumerable.Range(0, 7).Select(Function(i) keys.Float(3, 4 * i)))
     End Sub
 
     <Fact>

@@ -93,9 +93,9 @@ Friend Class TestPackage
     End Function
 
     ''' <summary>
-    ''' Bones Root, Spine and Head; a sequence Base of one frame, one key a bone, and a sequence Walk
-    ''' whose two keys a bone, at times 0 and 0.5, are resampled to four frames. Root's Walk track holds
-    ''' one rotation key for both times.
+    ''' Bones Root, Spine and Head, and two sequences with the same two keys a bone, at times 0 and
+    ''' 0.5: Base, of two frames, takes them as they are, while Walk resamples them to four frames.
+    ''' Root's tracks hold one rotation key for both times.
     ''' </summary>
     Function Animation(Optional ByVal extraByte As Boolean = False) As Byte()
         Dim b As New Body
@@ -105,15 +105,15 @@ Friend Class TestPackage
             b.Compact(Name({"Root", "Spine", "Head"}(i))) : b.Write(0UI) : b.Write(Math.Max(i - 1, 0))
         Next
         b.Compact(2)
-        For Each keys As Integer In {1, 2}
+        For seq As Integer = 0 To 1
             b.Floats(0, 0, 0, 1) : b.Write(0) : b.Write(0UI)
             b.Compact(3) : b.Write(0) : b.Write(1) : b.Write(2)
             b.Compact(3)
             For bone As Integer = 0 To 2
                 b.Write(0UI)
-                b.Compact(If(bone = 0, 1, keys)) : b.Floats(0, 0, 0, 1) : If keys = 2 And bone > 0 Then b.Floats(1, 0, 0, 0)
-                b.Compact(keys) : b.Floats(0, 0, bone) : If keys = 2 Then b.Floats(8, 0, bone)
-                b.Compact(keys) : b.Floats(0) : If keys = 2 Then b.Floats(0.5)
+                b.Compact(If(bone = 0, 1, 2)) : b.Floats(0, 0, 0, 1) : If bone > 0 Then b.Floats(1, 0, 0, 0)
+                b.Compact(2) : b.Floats(0, 0, bone, 8, 0, bone)
+                b.Compact(2) : b.Floats(0, 0.5)
             Next
             b.Write(0UI) : b.Compact(0) : b.Compact(0) : b.Compact(0)
         Next
@@ -121,7 +121,7 @@ Friend Class TestPackage
         For Each seq As String In {"Base", "Walk"}
             b.Compact(Name(seq)) : b.Compact(Name("Default"))
             b.Compact(0) : b.Compact(0) : b.Compact(0) : b.Compact(0) : b.Compact(0)
-            b.Write(0) : b.Write(If(seq = "Base", 1, 4))
+            b.Write(0) : b.Write(If(seq = "Base", 2, 4))
             b.Compact(1) : b.Floats(0.5) : b.Compact(Name("FootStep"))
             b.Floats(30)
         Next
