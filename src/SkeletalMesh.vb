@@ -27,7 +27,7 @@ Public Class SkeletalMesh : Inherits LodMesh
     Public Sub New(ByVal obj As UPLib.PackageClasses.ExportTableItem)
         Form1.SetStatus("Parsing mesh...")
 
-        Dim i, j, k, l, m, n, o, p As Integer
+        Dim j, TriCount, TextureCount, CollapsePointCount, FaceLevelCount, FaceCount, CollapseWedgeCount, WedgeCount As Integer
         With obj.Data.R
             Me.Obj = obj
 
@@ -50,18 +50,18 @@ Public Class SkeletalMesh : Inherits LodMesh
             VertData = .ReadInts(GeomGroupCount) ' Array for material polys. (empty usually)
 
 
-            k = .ReadCompact()
+            TriCount = .ReadCompact()
             ' The triangle list must also be empty, since it is never read.
-            Utils.Assert(k = 0)
+            Utils.Assert(TriCount = 0)
 
             'Not read. Seems to be always empty.
             Tris = {}
 
 
-            l = .ReadCompact()
+            TextureCount = .ReadCompact()
             ' At least one texture is required, and fewer than 256.
-            Utils.Assert(l > 0 And l < &H100)
-            For j = 0 To l - 1
+            Utils.Assert(TextureCount > 0 And TextureCount < &H100)
+            For j = 0 To TextureCount - 1
                 Textures.Add(.ReadCompact())
             Next
 
@@ -70,21 +70,21 @@ Public Class SkeletalMesh : Inherits LodMesh
             RotOrigin = .ReadRotator()
 
 
-            m = .ReadCompact()
-            Utils.Assert(GeomGroupCount Mod m = 0)
-            For j = 0 To m - 1
+            CollapsePointCount = .ReadCompact()
+            Utils.Assert(GeomGroupCount Mod CollapsePointCount = 0)
+            For j = 0 To CollapsePointCount - 1
                 CollapsePointThus.Add(.ReadUInt16())
             Next
 
-            n = .ReadCompact()
-            Utils.Assert(n >= 0)
-            For j = 0 To n - 1
+            FaceLevelCount = .ReadCompact()
+            Utils.Assert(FaceLevelCount >= 0)
+            For j = 0 To FaceLevelCount - 1
                 FaceLevel.Add(.ReadUInt16())
             Next
 
-            o = .ReadCompact()
-            Utils.Assert(o >= 0)
-            For j = 0 To o - 1
+            FaceCount = .ReadCompact()
+            Utils.Assert(FaceCount >= 0)
+            For j = 0 To FaceCount - 1
                 Dim face As New MeshFace
                 face.iWedge0 = .ReadUInt16()
                 face.iWedge1 = .ReadUInt16()
@@ -99,16 +99,16 @@ Public Class SkeletalMesh : Inherits LodMesh
                 Utils.Assert(face.MaterialIndex < &H8000)
             Next
 
-            i = .ReadCompact()
-            Utils.Assert(i >= 0)
-            For j = 0 To i - 1
+            CollapseWedgeCount = .ReadCompact()
+            Utils.Assert(CollapseWedgeCount >= 0)
+            For j = 0 To CollapseWedgeCount - 1
                 CollapseWedgeThus.Add(.ReadUInt16())
             Next
 
-            p = .ReadCompact()
+            WedgeCount = .ReadCompact()
             ' There must be one wedge per CollapseWedgeThus entry.
-            Utils.Assert(p >= 0) : Utils.Assert(p = i)
-            For j = 0 To p - 1
+            Utils.Assert(WedgeCount >= 0) : Utils.Assert(WedgeCount = CollapseWedgeCount)
+            For j = 0 To WedgeCount - 1
                 Dim Wedge As MeshWedge
                 Wedge.iVertex = .ReadUInt16()
                 'I am not sure whether y=1-v override is a good idea.
@@ -155,7 +155,7 @@ Public Class SkeletalMesh : Inherits LodMesh
             Dim NumPoints As Integer
             NumPoints = .ReadCompact()
             ' There must be one point per CollapsePointThus entry.
-            Utils.Assert(NumPoints = m)
+            Utils.Assert(NumPoints = CollapsePointCount)
             Utils.Assert(NumPoints > 0 And NumPoints < 32768)
             For j = 0 To NumPoints - 1
                 Points.Add(.ReadVector())
