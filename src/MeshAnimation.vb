@@ -134,8 +134,7 @@ Public Class MeshAnimation
         UPLib.Utils.Assert(count >= 0, "")
         For i As Integer = 0 To count - 1
             t.KeyPos.Add(r.ReadVector)
-            Dim v As UPLib.Vector = t.KeyPos(i)
-            UPLib.Utils.Assert(Not v.IsWeird, "")
+            UPLib.Utils.Assert(Not t.KeyPos(i).IsWeird, "")
         Next
 
         count = r.ReadCompact
@@ -261,10 +260,10 @@ Public Class AnalogTrack
             t.Flags = Me.Flags
             For i As Integer = 0 To newFrameCount - 1
                 ' Times are fractions in [0, 1). For example, 4 frames give 0, 0.25, 0.5 and 0.75.
-                Dim time As Double = i / newFrameCount
-                t.KeyTime.Add(CSng(time))
-                t.KeyPos.Add(Me.GetInterpKeyPos(CSng(time)))
-                t.KeyQuat.Add(Me.GetInterpKeyQuat(CSng(time)))
+                Dim time As Single = i / newFrameCount
+                t.KeyTime.Add(time)
+                t.KeyPos.Add(Me.GetInterpKeyPos(time))
+                t.KeyQuat.Add(Me.GetInterpKeyQuat(time))
             Next
 
             Return t

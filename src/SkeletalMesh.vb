@@ -132,9 +132,8 @@ Public Class SkeletalMesh : Inherits LodMesh
             Next
 
             For j = 0 To Faces.Count - 1
-                Dim face As MeshFace = Faces(j)
                 ' Every face must name a material that was actually read.
-                Utils.Assert(face.MaterialIndex < MaterialCount)
+                Utils.Assert(Faces(j).MaterialIndex < MaterialCount)
             Next
 
             MeshScaleMax = .ReadSingle()
@@ -160,8 +159,7 @@ Public Class SkeletalMesh : Inherits LodMesh
             For j = 0 To NumPoints - 1
                 Points.Add(.ReadVector())
 
-                Dim v As UPLib.Vector = Points(j)
-                Utils.Assert(Not v.IsWeird())
+                Utils.Assert(Not Points(j).IsWeird())
             Next
 
             Dim RefBoneCount As Integer
