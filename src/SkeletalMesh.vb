@@ -376,7 +376,7 @@ Public Class SkeletalMesh : Inherits LodMesh
                 For j As Integer = wbi.WeightIndex To (wbi.WeightIndex + wbi.Number - 1)
                     ' Weights are stored as 16-bit fractions: 65535 becomes 1.0 and 32768 becomes
                     ' about 0.5.
-                    w.WriteSingle(BoneWeights(j).BoneWeight / &HFFFF)
+                    w.WriteSingle(BoneWeights(j).BoneWeight / UInt16.MaxValue)
                     w.WriteInt32(BoneWeights(j).PointIndex)
                     w.WriteInt32(i)
                 Next
