@@ -50,9 +50,9 @@ Public Class MeshAnimation
                 UPLib.Utils.Assert(m.BoneIndices(j) = j, "")
             Next
 
-            Dim count2 As Integer = r.ReadCompact
-            UPLib.Utils.Assert(count2 >= 0, "")
-            For j = 0 To count2 - 1
+            Dim trackCount As Integer = r.ReadCompact
+            UPLib.Utils.Assert(trackCount >= 0, "")
+            For j = 0 To trackCount - 1
                 Dim track As AnalogTrack = ReadAnalogTrack(r)
                 m.AnimTracks.Add(track)
                 ' Each track's last time key must come before the chunk's TrackTime.

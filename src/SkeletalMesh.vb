@@ -403,16 +403,16 @@ Public Class SkeletalMesh : Inherits LodMesh
                     For Each b As NamedBone In Anims.RefBones
                         ' List.Find returns a zeroed bone when no name matches, so such a bone
                         ' gets zero children, orientation and position.
-                        Dim b2 As MeshBone = RefSkeleton.Find(Function(x As MeshBone) x.Name = b.Name)
+                        Dim meshBone As MeshBone = RefSkeleton.Find(Function(x As MeshBone) x.Name = b.Name)
                         w.WriteFixedString(Obj.Pkg.GetName(b.Name), 64)
                         w.WriteUInt32(b.Flags)
-                        w.WriteInt32(b2.NumChildern)
+                        w.WriteInt32(meshBone.NumChildern)
                         w.WriteInt32(b.ParentIndex)
-                        w.WriteSingle(b2.BonePos.Orientation.X)
-                        w.WriteSingle(b2.BonePos.Orientation.Y)
-                        w.WriteSingle(b2.BonePos.Orientation.Z)
-                        w.WriteSingle(b2.BonePos.Orientation.W)
-                        w.WriteVector(b2.BonePos.Position)
+                        w.WriteSingle(meshBone.BonePos.Orientation.X)
+                        w.WriteSingle(meshBone.BonePos.Orientation.Y)
+                        w.WriteSingle(meshBone.BonePos.Orientation.Z)
+                        w.WriteSingle(meshBone.BonePos.Orientation.W)
+                        w.WriteVector(meshBone.BonePos.Position)
                         w.WriteInt32(0)
                         w.WriteInt32(0)
                         w.WriteInt32(0)
